@@ -10,9 +10,8 @@ Module GenRepUpMain
 
         Dim appname As String
 
-        ' CodeBase is a file URI, so the folder is taken from it first and then converted to a
-        ' local path by Uri.LocalPath.
-        CurrentDir = IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.CodeBase)
+        ' CodeBase is a file URI: Uri.LocalPath turns it into a local path, whose folder is taken.
+        CurrentDir = IO.Path.GetDirectoryName(New Uri(Reflection.Assembly.GetExecutingAssembly.CodeBase).LocalPath)
         CurrentDir = New Uri(CurrentDir).LocalPath
 
 

@@ -78,6 +78,11 @@ Public Class ReportsResponse
     Public Property pdfFile64 As String
 End Class
 
+Public Class dataGetResponse
+    Public Property status As String
+    Public Property datasetPdv As String
+End Class
+
 Public Class StatsResponse
     Public Property status As Integer
     Public Property sucess As Integer

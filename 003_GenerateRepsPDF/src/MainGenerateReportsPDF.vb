@@ -53,9 +53,8 @@ Module MainGenerateReportsPDF
         sw.Start()
 
         ' Load App Settings
-        Vars.CurrentDir = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().CodeBase)
-        ' CodeBase is a file: URI, so GetDirectoryName keeps the scheme and Uri.LocalPath turns it
-        ' back into a plain directory path.
+        ' CodeBase is a file: URI; Uri.LocalPath turns it into a plain path, whose folder is taken.
+        Vars.CurrentDir = Path.GetDirectoryName(New Uri(Reflection.Assembly.GetExecutingAssembly().CodeBase).LocalPath)
         Vars.CurrentDir = New Uri(Vars.CurrentDir).LocalPath
         ' Datos y Reportes path
 
@@ -257,11 +256,11 @@ Module MainGenerateReportsPDF
                         AesEncryption.Decrypt_CBC(
                         strReportsDatos98)))
 
-                Dim AllReportsData As New AllReportsResponse
-                Dim LstAllReportsData As New List(Of AllReportsData)
+                Dim AllReportsData As New AllReportsResponseSwagger
+                Dim LstAllReportsData As New List(Of AllReportsDataSwagger)
 
                 ' No Iterations (98 excluded)
-                AllReportsData = JsonConvert.DeserializeObject(Of AllReportsResponse)(ReportsDataString, Vars.JSONDecimalSettings)
+                AllReportsData = JsonConvert.DeserializeObject(Of AllReportsResponseSwagger)(ReportsDataString, Vars.JSONDecimalSettings)
                 LstAllReportsData = AllReportsData.allReportsData
 
                 ' Only 98 is excluded from this count, while the loop below also skips 99. The
@@ -1229,8 +1228,7 @@ EndNow:
             ' Copy folder to ~reps.
 
             Dim strActualPath As String =
-                    New Uri(
-                        Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().CodeBase)).LocalPath
+                    Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase).LocalPath)
             Dim pathDirReps As String =
                     mPathDocsPdv & "Reps\Rpt"
             Dim pathZipReps As String = strActualPath & "\reps.zip"
@@ -1319,7 +1317,7 @@ EndNow:
         Try
 
             Dim location As String
-            location = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().CodeBase)
+            location = Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase).LocalPath)
             location = New Uri(location).LocalPath
             If Not File.Exists(location & "\z7za.exe") Then Return False
 

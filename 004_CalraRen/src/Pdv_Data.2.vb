@@ -5,6 +5,9 @@ Imports CalraRen.Libreria_32
 Imports CalraRen.Libreria_32.ValidSession
 
 Partial Public Class Pdv_Data
+    Dim strSQLQuery As String
+    Dim strBKFile As String
+    Dim rwPlu As DataRow
 End Class
 
 ''' <summary>

@@ -288,7 +288,7 @@ Partial Public Class Pdv_Data
             Return response
         End If
 
-        If Await GetDSPdv(repNum, False, "%", "now", "", False) Then
+        If Await GetDsPdvData(repNum, False, "%", "now", "", False) Then
             jsonString = JsonConvert.SerializeObject(dsPdvDta, Newtonsoft.Json.Formatting.Indented)
         Else
             mDllStatus = "500"

@@ -116,14 +116,14 @@ Partial Public Class Pdv_Data
                         ' GoTo jumps past the remaining branch. Every other path out of this block
                         ' returns False.
                         If bolStaAttach = True Then GoTo AttachOK
-                        GetDsPdvData = False
+                        Return False
                         Exit Function
                     End If
-                    GetDsPdvData = False
+                    Return False
                     Exit Function
                 Else
                     WriteErrorLog("Archivo " & strBkFilePath & " no se encuentra", True)
-                    GetDsPdvData = False
+                    Return False
                     Exit Function
                 End If
             End If
@@ -133,7 +133,7 @@ AttachOK:
             ' pSkipCheckBD skips this existence check. For "now" and report 99 the name checked is
             ' the live BDPdv.
             If Not pSkipCheckBD AndAlso Not CheckDatabaseExists(mStrPdvSvrSQL, strBKDatabase) Then
-                GetDsPdvData = False
+                Return False
                 Exit Function
             End If
 
@@ -2835,7 +2835,7 @@ ORDER BY
             End If
 
             WriteOpeFile(mPathDocsPdv & "Logs\PerfDebug.log", "GetDSPdv termina, regresa True")
-            GetDsPdvData = True
+            Return True
             Exit Function
         Catch ex As Exception
             ' On failure, the status is set to "500" and the step in flg is logged. The restored
@@ -2860,7 +2860,7 @@ ORDER BY
             End If
 
             CleanDT(pRepCve)
-            GetDsPdvData = False
+            Return False
             Exit Function
         End Try
 
