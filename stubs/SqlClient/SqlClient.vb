@@ -181,7 +181,15 @@ Namespace Global.System.Data.SqlClient
         End Function
 
         Public Function Fill(ByVal dt As DataTable) As Integer
-            Return Run(Function(sda) sda.Fill(dt))
+            Dim n As Integer = Run(Function(sda) sda.Fill(dt))
+            ' SQLite gives a computed column no type, where SQL Server types the sums and counts of
+            ' these queries as numbers: an empty result keeps that type.
+            If dt.Rows.Count = 0 Then
+                For Each c As DataColumn In dt.Columns
+                    If c.DataType Is GetType(Object) Then c.DataType = GetType(Decimal)
+                Next
+            End If
+            Return n
         End Function
 
         Public Function Fill(ByVal ds As DataSet, ByVal srcTable As String) As Integer

@@ -17,15 +17,14 @@ Namespace Libreria_32
         Public Function ReadCFGJSONFile(ByVal pLogError As Boolean, ByVal pCfgFile As String, ByVal pLogDebug As Boolean) As Task(Of Boolean)
             Dim strFile As String = pCfgFile
             If String.IsNullOrEmpty(strFile) Then
-                strFile = Path.Combine(Path.GetDirectoryName(New Uri(Reflection.Assembly.GetExecutingAssembly().CodeBase).LocalPath), "PdvCfg.json")
+                strFile = AssemblyDir & "PdvCfg.json"
             End If
             Try
                 Dim cfg As JObject = JObject.Parse(File.ReadAllText(strFile))
-                Dim appDir As String = AppDomain.CurrentDomain.BaseDirectory
                 mPathDocsPdv = If(CStr(cfg("PathDocsPdv")), "")
-                If mPathDocsPdv = "" Then mPathDocsPdv = appDir
+                If mPathDocsPdv = "" Then mPathDocsPdv = AssemblyDir
                 mPathDocs = If(CStr(cfg("PathDocs")), "")
-                If mPathDocs = "" Then mPathDocs = appDir
+                If mPathDocs = "" Then mPathDocs = AssemblyDir
                 mStrImpresorReportes = If(CStr(cfg("ImpresorReportes")), "")
                 uid = If(CStr(cfg("Uid")), "")
                 pwd = If(CStr(cfg("Pwd")), "")
@@ -197,10 +196,9 @@ Namespace Libreria_32
         ''' </summary>
         Public Function Extract7zLocal(ByVal strZipname As String, ByVal strTargetDir As String, Optional ByVal strFiles As String = "") As Boolean
             Try
-                Dim location As String = Path.GetDirectoryName(New Uri(Reflection.Assembly.GetExecutingAssembly().CodeBase).LocalPath)
-                If Not File.Exists(location & "\z7za.exe") Then Return False
+                If Not File.Exists(AssemblyDir & "z7za.exe") Then Return False
                 Dim pr As New Process
-                pr.StartInfo.FileName = location & "\z7za.exe"
+                pr.StartInfo.FileName = AssemblyDir & "z7za.exe"
                 pr.StartInfo.Arguments = "-y -bb3 x -r " & ControlChars.Quote & strZipname & ControlChars.Quote &
                     " -o" & ControlChars.Quote & strTargetDir & ControlChars.Quote & strFiles
                 pr.StartInfo.UseShellExecute = False

@@ -11,10 +11,13 @@ Namespace Libreria_32
         ' Folder of the running program, set by Main.
         Public CurrentDir As String = String.Empty
 
+        ' Folder of this assembly, with a separator at its end.
+        Public ReadOnly AssemblyDir As String = IO.Path.GetDirectoryName(New Uri(Reflection.Assembly.GetExecutingAssembly().CodeBase).LocalPath) & IO.Path.DirectorySeparatorChar
+
         ' Root of data, logs and reports; it ends with a separator. Until the configuration is read
-        ' it is the folder of the running assembly.
-        Public mPathDocsPdv As String = AppDomain.CurrentDomain.BaseDirectory
-        Public mPathDocs As String = AppDomain.CurrentDomain.BaseDirectory
+        ' it is the folder of this assembly.
+        Public mPathDocsPdv As String = AssemblyDir
+        Public mPathDocs As String = AssemblyDir
 
         ' Numbers with decimals are read as Decimal.
         Public JSONDecimalSettings As New JsonSerializerSettings With {.FloatParseHandling = FloatParseHandling.Decimal}
