@@ -32,9 +32,9 @@ INSERT INTO PdvCdx (PdvCdx_Cve, PdvCdx_Ptr, PdvCdx_Can, PdvCdx_Sub, PdvCdx_Iva, 
  (6, 2, 1, 5.5, 0, '', '88901', 'L2', '0', '2', 'E1', 'E1', 5.5, 0, 0, 0),
  (7, 3, 1, 3.5, 0, '', '8901', 'L1', '0', '1', 'E1', 'E1', 3.5, 0, 0, 0),
  (8, 3, 1, 10.75, 1.72, '', '1001', 'L1', '0', '1', 'E1', 'E1', 10.75, 1.72, 0, 0);
-INSERT INTO PdvPag (PdvPag_Con, PdvPag_Ptr, PdvPag_Loc, PdvPag_Plu, PdvPag_NomL, PdvPag_Imp, PdvPag_Pro, PdvPag_Tca) VALUES
- (1, 1, 'L1', '91001', 'Efectivo', 41.21, 2.5, 1), (2, 1, 'L1', '91102', 'Dolares', 19.5, 0, 19.5),
- (3, 2, 'L2', '91001', 'Efectivo', 46.69, 0, 1), (4, 3, 'L1', '91001', 'Efectivo', 12.47, 0, 1);"
+INSERT INTO PdvPag (PdvPag_Con, PdvPag_Ptr, PdvPag_Loc, PdvPag_Plu, PdvPag_NomL, PdvPag_Imp, PdvPag_Pro, PdvPag_Tca, PdvPag_Abr) VALUES
+ (1, 1, 'L1', '91001', 'Efectivo', 41.21, 2.5, 1, 'E1'), (2, 1, 'L1', '91102', 'Dolares', 19.5, 0, 19.5, 'E1'),
+ (3, 2, 'L2', '91001', 'Efectivo', 46.69, 0, 1, 'E1'), (4, 3, 'L1', '91001', 'Efectivo', 12.47, 0, 1, 'E1');"
 
     ' A server folder with BDPdv made from the schema and the rows given, and the configuration
     ' beside CalraRen.dll pointing at it.

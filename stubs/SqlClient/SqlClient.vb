@@ -224,7 +224,7 @@ Namespace Global.System.Data.SqlClient
             sql = Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", ic)
             sql = Regex.Replace(sql, "\bVARCHAR\s*\(\s*MAX\s*\)", "TEXT", ic)
             sql = Regex.Replace(sql, "\bINFORMATION_SCHEMA\.COLUMNS\b",
-                                "(SELECT 'dbo' AS TABLE_SCHEMA, m.name AS TABLE_NAME, p.name AS COLUMN_NAME FROM sqlite_master AS m, pragma_table_info(m.name) AS p WHERE m.type = 'table')", ic)
+                                "(SELECT 'dbo' AS TABLE_SCHEMA, m.name || '' AS TABLE_NAME, p.name || '' AS COLUMN_NAME FROM sqlite_master AS m, pragma_table_info(m.name) AS p WHERE m.type = 'table')", ic)
             Return sql
         End Function
 

@@ -191,7 +191,8 @@ Namespace Libreria_32
 
         ''' <summary>
         ''' Extracts strZipname into strTargetDir with the z7za.exe beside the assembly; strFiles, when
-        ''' given, starts with a space. False when z7za.exe is missing or can't run; the exit code
+        ''' given, starts with a space. The folder goes without its last separator, which would escape
+        ''' the closing quote. False when z7za.exe is missing or can't run; the exit code
         ''' is kept in mExitCode.
         ''' </summary>
         Public Function Extract7zLocal(ByVal strZipname As String, ByVal strTargetDir As String, Optional ByVal strFiles As String = "") As Boolean
@@ -200,7 +201,7 @@ Namespace Libreria_32
                 Dim pr As New Process
                 pr.StartInfo.FileName = AssemblyDir & "z7za.exe"
                 pr.StartInfo.Arguments = "-y -bb3 x -r " & ControlChars.Quote & strZipname & ControlChars.Quote &
-                    " -o" & ControlChars.Quote & strTargetDir & ControlChars.Quote & strFiles
+                    " -o" & ControlChars.Quote & strTargetDir.TrimEnd("\"c, "/"c) & ControlChars.Quote & strFiles
                 pr.StartInfo.UseShellExecute = False
                 pr.StartInfo.RedirectStandardOutput = True
                 pr.StartInfo.RedirectStandardError = True
