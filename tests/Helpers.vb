@@ -61,6 +61,24 @@ Module Helpers
         Return dt
     End Function
 
+    ' A copy of a program's build output in a folder of its own, with its configuration.
+    Public Function CopyProgram(ByVal project As String, ByVal ParamArray settings As String()) As String
+        Dim dir As String = NewTempDir()
+        Dim src As String = ProgramDir(project)
+        For Each f As String In Directory.GetFiles(src, "*", SearchOption.AllDirectories)
+            Dim dst As String = dir & f.Substring(src.Length + 1)
+            Directory.CreateDirectory(Path.GetDirectoryName(dst))
+            File.Copy(f, dst)
+        Next
+        WriteConfig(dir & "PdvCfg.json", settings)
+        Return dir
+    End Function
+
+    Public Sub WriteScript(ByVal file As String, ByVal text As String, ByVal executable As Boolean)
+        IO.File.WriteAllText(file, "#!/bin/sh" & vbLf & text & vbLf)
+        If executable Then Process.Start("chmod", "+x " & file).WaitForExit()
+    End Sub
+
     ' Runs a program of the solution under Mono, as its users do, and waits for it.
     Public Sub RunProgram(ByVal exe As String, ByVal args As String, ByVal workDir As String)
         Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & args) With {.UseShellExecute = False, .WorkingDirectory = workDir}
