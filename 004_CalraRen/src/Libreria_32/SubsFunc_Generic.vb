@@ -21,10 +21,10 @@ Namespace Libreria_32
             End If
             Try
                 Dim cfg As JObject = JObject.Parse(File.ReadAllText(strFile))
-                mPathDocsPdv = If(CStr(cfg("PathDocsPdv")), "")
-                If mPathDocsPdv = "" Then mPathDocsPdv = AssemblyDir
-                mPathDocs = If(CStr(cfg("PathDocs")), "")
-                If mPathDocs = "" Then mPathDocs = AssemblyDir
+                ' Folders are taken from the program's folder unless they are absolute.
+                Dim folder = Function(key As String) Path.Combine(AssemblyDir, If(CStr(cfg(key)), ""))
+                mPathDocsPdv = folder("PathDocsPdv")
+                mPathDocs = folder("PathDocs")
                 mStrImpresorReportes = If(CStr(cfg("ImpresorReportes")), "")
                 uid = If(CStr(cfg("Uid")), "")
                 pwd = If(CStr(cfg("Pwd")), "")
@@ -40,8 +40,8 @@ Namespace Libreria_32
                 mStrOpeSvrSQL = If(CStr(cfg("OpeSvrSQL")), "")
                 mStrBDOpe = If(CStr(cfg("BDOpe")), "")
                 mStrBDOpeConn = "Server=" & mStrOpeSvrSQL & ";uid=" & uid & ";pwd=" & pwd & ";database=" & mStrBDOpe & ";Connection Timeout=" & mIntSQLTimeOut
-                mStrSierraBDBakPath = If(CStr(cfg("SierraBDBakPath")), "")
-                mStrSierraBDBakCsPath = If(CStr(cfg("SierraBDBakCsPath")), "")
+                mStrSierraBDBakPath = folder("SierraBDBakPath")
+                mStrSierraBDBakCsPath = folder("SierraBDBakCsPath")
                 mStrAesKey = If(CStr(cfg("AesKey")), "")
                 mStrAesIV = If(CStr(cfg("AesIV")), "")
                 If pLogDebug Then WriteDebugLog("Configuracion leida de " & strFile)
