@@ -45,14 +45,16 @@ INSERT INTO PdvCta (PdvCta_Con, PdvCta_Per, PdvCta_StaAbi, PdvCta_Loc) VALUES (1
             Dim d As Date = monday.AddDays(i - 1)
             Assert.Equal(If(d = today, Live, If(sales.ContainsKey(d), sales(d), 0D)), CDec(diario("d" & i)))
         Next
-        ' This week, the last four weeks and this month add the live total to their stored days.
+        ' This week, the last four weeks and this month add the live total to their stored days;
+        ' a week 53 has no slot and counts 0.
         Dim w As Integer = Week(today)
-        Dim thisWeek As Decimal = sales.Where(Function(kv) Week(kv.Key) = w).Sum(Function(kv) kv.Value) + Live
-        Assert.Equal(thisWeek, CDec(ds.Tables("semanal").Rows(0)("s" & w)))
+        Dim thisWeek As Decimal = If(w > 52, 0D, sales.Where(Function(kv) Week(kv.Key) = w).Sum(Function(kv) kv.Value) + Live)
+        If w <= 52 Then Assert.Equal(thisWeek, CDec(ds.Tables("semanal").Rows(0)("s" & w)))
         Assert.Equal(thisWeek, CDec(ds.Tables("ultimas4semanas").Rows(0)("u4")))
+        For m As Integer = 1 To today.Month
+            Assert.Equal(sales.Where(Function(kv) kv.Key.Month = m).Sum(Function(kv) kv.Value) + If(m = today.Month, Live, 0D), CDec(ds.Tables("mensual").Rows(0)("m" & m)))
+        Next
         Dim thisMonth As Decimal = sales.Where(Function(kv) kv.Key.Month = today.Month).Sum(Function(kv) kv.Value) + Live
-        Assert.Equal(thisMonth, CDec(ds.Tables("mensual").Rows(0)("m" & today.Month)))
-        If today.Month > 1 Then Assert.Equal(5000.75D, CDec(ds.Tables("mensual").Rows(0)("m" & (today.Month - 1))))
         ' Guests: closed, open, target, closed against the target.
         Assert.Equal({10D, 3D, 20D, 50D}, ds.Tables("comensales").Rows(0).ItemArray.Select(Function(v) CDec(v)).ToArray)
         ' Summary: today and its change against yesterday, week, month, year and its change against
