@@ -29,17 +29,17 @@ Namespace Libreria_32
                 uid = If(CStr(cfg("Uid")), "")
                 pwd = If(CStr(cfg("Pwd")), "")
                 mIntSQLTimeOut = If(CType(cfg("SQLTimeOut"), Integer?), 30)
-                mStrBDDatConn = "Server=" & CStr(cfg("DatSvrSQL")) & ";uid=" & uid & ";pwd=" & pwd & ";database=" & CStr(cfg("BDDat")) & ";Connection Timeout=" & mIntSQLTimeOut
+                mStrBDDatConn = ServerConn(CStr(cfg("DatSvrSQL")), If(CStr(cfg("BDDat")), ""))
                 mStrPdvSvrSQL = If(CStr(cfg("PdvSvrSQL")), "")
                 mIntSucSis = If(CType(cfg("SucSis"), Integer?), 1)
                 mIntReportsSucBdPdv = If(CType(cfg("ReportsSucBdPdv"), Integer?), 0)
                 mStrAnvSvrSQL = If(CStr(cfg("AnvSvrSQL")), "")
                 mStrAnvLic = If(CStr(cfg("AnvLic")), "")
                 mStrBDAnv = If(CStr(cfg("BDAnv")), "")
-                mStrBDAnvConn = "Server=" & mStrAnvSvrSQL & ";uid=" & uid & ";pwd=" & pwd & ";database=" & mStrBDAnv & ";Connection Timeout=" & mIntSQLTimeOut
+                mStrBDAnvConn = ServerConn(mStrAnvSvrSQL, mStrBDAnv)
                 mStrOpeSvrSQL = If(CStr(cfg("OpeSvrSQL")), "")
                 mStrBDOpe = If(CStr(cfg("BDOpe")), "")
-                mStrBDOpeConn = "Server=" & mStrOpeSvrSQL & ";uid=" & uid & ";pwd=" & pwd & ";database=" & mStrBDOpe & ";Connection Timeout=" & mIntSQLTimeOut
+                mStrBDOpeConn = ServerConn(mStrOpeSvrSQL, mStrBDOpe)
                 mStrSierraBDBakPath = folder("SierraBDBakPath")
                 mStrSierraBDBakCsPath = folder("SierraBDBakCsPath")
                 mStrAesKey = If(CStr(cfg("AesKey")), "")
@@ -131,6 +131,7 @@ Namespace Libreria_32
             Return idx
         End Function
 
+        ' The connection string in the form the code builds its own; without a database, the server.
         Private Function ServerConn(ByVal strServer As String, ByVal strDatabase As String) As String
             Return "Server=" & strServer & ";uid=" & uid & ";pwd=" & pwd & If(strDatabase = "", "", ";database=" & strDatabase) & ";Connection Timeout=" & mIntSQLTimeOut
         End Function
