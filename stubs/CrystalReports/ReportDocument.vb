@@ -107,6 +107,7 @@ Namespace Global.CrystalDecisions.CrystalReports.Engine
 
         ' A PDF of Helvetica text, 60 lines a page.
         Private Shared Function Pdf(ByVal lines As List(Of String)) As Byte()
+            Dim enc As Encoding = Encoding.GetEncoding("iso-8859-1")
             Dim pages As New List(Of String)
             For i As Integer = 0 To Math.Max(lines.Count - 1, 0) Step 60
                 Dim sb As New StringBuilder("BT /F1 9 Tf 11 TL 30 810 Td" & vbLf)
@@ -122,10 +123,8 @@ Namespace Global.CrystalDecisions.CrystalReports.Engine
                 "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica /Encoding /WinAnsiEncoding >>"}
             For n As Integer = 0 To pages.Count - 1
                 objs.Add("<< /Type /Page /Parent 2 0 R /MediaBox [0 0 595 842] /Resources << /Font << /F1 3 0 R >> >> /Contents " & (5 + 2 * n) & " 0 R >>")
-                Dim content As Byte() = Encoding.GetEncoding("iso-8859-1").GetBytes(pages(n))
-                objs.Add("<< /Length " & content.Length & " >>" & vbLf & "stream" & vbLf & pages(n) & vbLf & "endstream")
+                objs.Add("<< /Length " & enc.GetByteCount(pages(n)) & " >>" & vbLf & "stream" & vbLf & pages(n) & vbLf & "endstream")
             Next
-            Dim enc As Encoding = Encoding.GetEncoding("iso-8859-1")
             Dim ms As New MemoryStream
             Dim offsets As New List(Of Long)
             Dim write = Sub(t As String)
