@@ -34,10 +34,12 @@ Public Class GenRepUpTests
         Dim ds As New DataSet
         ds.Tables.Add("t").Columns.Add("v", GetType(Integer))
         ds.Tables("t").Rows.Add(1)
-        Dim original As New StatsResponse With {.msg = "ok", .site = 7, .data = ds}
+        Dim original As New StatsResponse With {.msg = "ok", .site = 7, .totalHashTime = 1.5, .totalDataByteSize = 5000, .data = ds}
         Dim copy As StatsResponse = original.DeepCopy()
         copy.data.Tables("t").Rows(0)("v") = 2
         Assert.Equal({"ok", "7", "1", "2"}, {copy.msg, CStr(copy.site), CStr(original.data.Tables("t").Rows(0)("v")), CStr(copy.data.Tables("t").Rows(0)("v"))})
+        Assert.Equal(1.5, copy.totalHashTime)
+        Assert.Equal(5000L, copy.totalDataByteSize)
     End Sub
 
 End Class

@@ -138,6 +138,8 @@ Public Class StatsResponse
         c.netVersion = Me.netVersion
         c.pdvVersion = Me.pdvVersion
         c.backendPdvVersion = Me.backendPdvVersion
+        c.totalHashTime = Me.totalHashTime
+        c.totalDataByteSize = Me.totalDataByteSize
         ' A Nothing DataSet stays Nothing in the copy instead of failing on Copy.
         If Me.data IsNot Nothing Then
             ' DataSet.Copy duplicates both schema and rows, so edits to the copy's tables
