@@ -6,10 +6,6 @@ Public Class WideLoadTests
         Return New Pdv_Data().GetDsPdvData("01", False, "%", backupDate, "", attach).Result
     End Function
 
-    Private Shared Function Sum(ByVal dt As DataTable, ByVal col As String) As Decimal
-        Return dt.Rows.Cast(Of DataRow).Sum(Function(r) CDec(r(col)))
-    End Function
-
     <Fact>
     Public Sub WideLoad_GivesCategoriesCurrenciesAndOpeTables()
         Dim dir As String = PdvDataTests.NewServer(PdvDataTests.Seed)
@@ -17,15 +13,18 @@ Public Class WideLoadTests
                "INSERT INTO OpeRec (OpeRec_Cve, OpeRec_Des) VALUES ('R1', 'Salsa');
                 INSERT INTO OpeIns (OpeIns_Cve, OpeIns_Des) VALUES ('I1', 'Tomate');
                 INSERT INTO OpeCdx (OpeCdx_Con, OpeCdx_Cve, OpeCdx_Ins, OpeCdx_Vol) VALUES ('R1', '1', 'I1', 2.5);")
+        ' Whole amounts, as most menus have: 10 + 10 + 10 in category 1 and 40 in category 2; 100 at 19.
+        RunSql(dir & "BDPdv.db", "UPDATE PdvCdx SET PdvCdx_Sub = CASE PdvCdx_Plu WHEN '2001' THEN 40 ELSE 10 END, PdvCdx_Iva = 0 WHERE PdvCdx_Plu < '3';
+                UPDATE PdvPag SET PdvPag_Imp = 100, PdvPag_Tca = 19 WHERE PdvPag_Con = 2;")
         Assert.True(Load("now", True))
         Dim ds As DataSet = mDsBdPdvData
 
         ' Categories by the first one, two and three characters of the PLU, without 88 and up.
         Dim cat As DataTable = ds.Tables("salesbycategory")
         Assert.Equal({"Categoria 1", "Categoria 2"}, cat.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("name"))).ToArray)
-        Assert.Equal(72.5D, CDec(cat.Rows(0)("amount")))
+        Assert.Equal(30D, CDec(cat.Rows(0)("amount")))
         For Each t As String In {"salesbycategory", "salesbysubcategory", "salesbysupercategory"}
-            Assert.Equal(100D, Decimal.Round(Sum(ds.Tables(t), "perct"), 6))
+            Assert.Equal({42.857D, 57.143D}, ds.Tables(t).Rows.Cast(Of DataRow).Select(Function(r) Decimal.Round(CDec(r("perct")), 3)).ToArray)
         Next
         Assert.Equal({"Caja 1", "Caja 2"}, ds.Tables("salesbypos").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("posname"))).ToArray)
 
@@ -36,6 +35,7 @@ Public Class WideLoadTests
         Dim pag As DataTable = ds.Tables("PdvPag")
         Assert.Equal({"91102"}, pag.Select("PdvPag_IsForeignCurrency = 1").Select(Function(r) CStr(r("PdvPag_Plu"))).ToArray)
         Assert.Equal("Juan Perez", pag.Rows(0)("PdvPag_AbrNomL"))
+        Assert.Equal(5.26D, CDec(pag.Rows(1)("PdvPag_Conversion")))
 
         ' Open accounts recomputed from their lines; names joined.
         Dim cta As DataTable = ds.Tables("PdvCta")

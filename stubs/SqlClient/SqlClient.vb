@@ -214,6 +214,9 @@ Namespace Global.System.Data.SqlClient
             sql = Regex.Replace(sql, "\bdbo\.", "", ic)
             sql = Regex.Replace(sql, "\{\s*fn\s+(\w+\s*\([^()]*\))\s*\}", "$1", ic)
             sql = Regex.Replace(sql, "\bSET\s+DATEFIRST\s+1\s*;", "", ic)
+            ' SQL Server keeps the fractions when it divides these DECIMAL values; SQLite divides two
+            ' whole ones as integers.
+            sql = sql.Replace("/", "* 1.0 /")
             sql = Regex.Replace(sql, "\bDAYOFYEAR\s*\(([^()]*)\)", "CAST(strftime('%j', $1) AS INTEGER)", ic)
             sql = Regex.Replace(sql, "\bDAY\s*\(([^()]*)\)", "CAST(strftime('%d', $1) AS INTEGER)", ic)
             sql = Regex.Replace(sql, "\bMONTH\s*\(([^()]*)\)", "CAST(strftime('%m', $1) AS INTEGER)", ic)
@@ -223,6 +226,9 @@ Namespace Global.System.Data.SqlClient
             sql = Regex.Replace(sql, "('[^']*')\s*\+", "$1 ||")
             sql = Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", ic)
             sql = Regex.Replace(sql, "\bVARCHAR\s*\(\s*MAX\s*\)", "TEXT", ic)
+            ' CAST to DECIMAL(p,s) rounds to s places.
+            sql = Regex.Replace(sql, "\bCAST\s*\(((?>[^()]|\((?<n>)|\)(?<-n>))*(?(n)(?!)))\s+AS\s+DECIMAL\s*\(\s*(\d+)\s*,\s*(\d+)\s*\)\s*\)",
+                                "CAST(ROUND($1, $3) AS DECIMAL($2,$3))", ic)
             sql = Regex.Replace(sql, "\bINFORMATION_SCHEMA\.COLUMNS\b",
                                 "(SELECT 'dbo' AS TABLE_SCHEMA, m.name || '' AS TABLE_NAME, p.name || '' AS COLUMN_NAME FROM sqlite_master AS m, pragma_table_info(m.name) AS p WHERE m.type = 'table')", ic)
             Return sql
