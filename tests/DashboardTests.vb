@@ -46,9 +46,9 @@ INSERT INTO PdvCta (PdvCta_Con, PdvCta_Per, PdvCta_StaAbi, PdvCta_Loc) VALUES (1
             Assert.Equal(If(d = today, Live, If(sales.ContainsKey(d), sales(d), 0D)), CDec(diario("d" & i)))
         Next
         ' This week, the last four weeks and this month add the live total to their stored days;
-        ' a week 53 has no slot and counts 0.
+        ' semanal shows weeks 1 to 52 only.
         Dim w As Integer = Week(today)
-        Dim thisWeek As Decimal = If(w > 52, 0D, sales.Where(Function(kv) Week(kv.Key) = w).Sum(Function(kv) kv.Value) + Live)
+        Dim thisWeek As Decimal = sales.Where(Function(kv) Week(kv.Key) = w).Sum(Function(kv) kv.Value) + Live
         If w <= 52 Then Assert.Equal(thisWeek, CDec(ds.Tables("semanal").Rows(0)("s" & w)))
         Assert.Equal(thisWeek, CDec(ds.Tables("ultimas4semanas").Rows(0)("u4")))
         For m As Integer = 1 To today.Month

@@ -98,6 +98,8 @@ Public Class GenerateRepsPdfTests
         RunProgram(prog & "GenerateRepsPDF.exe", "/c:42 /s:9 /u:abc", prog)
         Assert.All(Query(db, "SELECT * FROM reportsData").Rows.Cast(Of DataRow), Sub(r) Assert.True(IsDBNull(r("reportesDatos")) AndAlso IsDBNull(r("reportesDatos98"))))
         Assert.Contains("No se encontraron datos, cliente: 000042 sucursal: 009", File.ReadAllText(prog & "Logs/GenerateRepsPDF/GenerateRepsPDF.log"))
+        ' The run without arguments ends normally, with its summary line.
+        Assert.Contains("] 000000 000 00 ", File.ReadAllText(prog & "Logs/GenerateRepsPDF/GenerateRepsPDF_Debug.log"))
     End Sub
 
     <Fact>

@@ -78,6 +78,11 @@ INSERT INTO PdvPag (PdvPag_Con, PdvPag_Ptr, PdvPag_Loc, PdvPag_Plu, PdvPag_NomL,
         Dim efectivo As DataRow = ds.Tables("Rep027").Select("PdvPag_Plu = '91001'")(0)
         Assert.Equal(2L, CLng(efectivo("Cantidad")))
         Assert.Equal(53.68D, CDec(efectivo("Importe")))
+
+        ' CleanDT empties the tables again on a second call, so they go to its new dataset.
+        Dim p As New Pdv_Data
+        p.CleanDT("01")
+        p.CleanDT("01")
     End Sub
 
     <Fact>

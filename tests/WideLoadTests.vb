@@ -46,6 +46,11 @@ Public Class WideLoadTests
         Assert.Equal("Salsa", ds.Tables("operec").Rows(0)("OpeRec_Des"))
         Assert.Equal("Tomate", ds.Tables("opecdx").Rows(0)("OpeIns_Des"))
         Assert.Equal(1, ds.Tables("opeins").Rows.Count)
+
+        ' With SucSis 0 PdvPrm is not read: 91102 has no rate, and the load goes on.
+        mIntSucSis = 0
+        Assert.True(New Pdv_Data().GetDsPdvData("01", False, "%", "now", "", True).Result)
+        Assert.True(IsDBNull(mDsBdPdvData.Tables("PluMonExt").Rows(0)("TipoCambio")))
     End Sub
 
     ' The oldest schema that the queries take: PdvCdx_TabIva stays, as the fixed join on it needs.

@@ -14,7 +14,7 @@ Imports System.Diagnostics
 ''' <summary>
 ''' Command-line entry module. For one client and branch it decrypts the stored report data, renders
 ''' each report to PDF and writes the data back with the PDFs embedded. The module-level fields are
-''' shared by Main, the Crystal preload thread and GetPdvBase64StringPDF.
+''' shared by Main and GetPdvBase64StringPDF.
 ''' </summary>
 Module MainGenerateReportsPDF
 
@@ -22,8 +22,8 @@ Module MainGenerateReportsPDF
     Dim lstArgs As List(Of String) = New List(Of String)
     Dim strRptTmp As String = String.Empty
     Dim UUID As String
-    Dim cliente As String
-    Dim sucursal As String
+    Dim cliente As String = String.Empty
+    Dim sucursal As String = String.Empty
 
     Dim GenRepLogger As log4net.ILog
     Dim GenRepDebugLog As log4net.ILog
@@ -161,8 +161,8 @@ Module MainGenerateReportsPDF
                 ' Starting Crystal Thread
                 Try
                     ' The preload runs alongside the database read and is never waited on. It
-                    ' assigns the same cyrReporte1 field that GetPdvBase64StringPDF replaces with
-                    ' a new ReportDocument on every call.
+                    ' loads a document of its own, so it never touches the cyrReporte1 field that
+                    ' GetPdvBase64StringPDF replaces with a new ReportDocument on every call.
                     Dim oThreadCrystal As System.Threading.Thread = New System.Threading.Thread(AddressOf LoadCrystal)
                     oThreadCrystal.Priority = ThreadPriority.BelowNormal
                     oThreadCrystal.Start()
@@ -983,8 +983,8 @@ EndNow:
             ' Export to PDF
             flg = 11214
             Try
-                ' Each call creates a new ReportDocument, replacing whatever the preload thread or
-                ' an earlier call left in the shared field.
+                ' Each call creates a new ReportDocument, replacing what an earlier call left in
+                ' the shared field.
                 cyrReporte1 = New ReportDocument
                 flg = 112141
                 ' A failed load is only logged here. SetDataSource below then fails, and the outer
@@ -1201,18 +1201,21 @@ EndNow:
         Catch ex As Exception
             WriteErrorLog("report export -- flg:" & flg.ToString & " rpt: " & report & " G: " & GUID & " -- " & ex.Message, False, Nothing)
             octeto = String.Empty
+            cyrReporte1.Dispose()
         End Try
         Return octeto
     End Function
 
     ''' <summary>
-    ''' Runs on its own thread from Main and loads 01.rpt into the shared cyrReporte1 field. Any
-    ''' error is only logged, and nothing waits for it to finish.
+    ''' Runs on its own thread from Main and loads 01.rpt into a document of its own, which it
+    ''' then releases. Any error is only logged, and nothing waits for it to finish.
     ''' </summary>
     Public Sub LoadCrystal()
         Try
-            cyrReporte1 = New ReportDocument
-            cyrReporte1.Load(Vars.mPathDocsPdv & "Reps\Rpt\01.rpt", OpenReportMethod.OpenReportByTempCopy)
+            Dim cyrPreload As ReportDocument = New ReportDocument
+            cyrPreload.Load(Vars.mPathDocsPdv & "Reps\Rpt\01.rpt", OpenReportMethod.OpenReportByTempCopy)
+            cyrPreload.Close()
+            cyrPreload.Dispose()
         Catch ex As Exception
             GenRepLogger.Error("Preloading Report", ex)
         End Try

@@ -190,7 +190,9 @@ Partial Public Class Pdv_Data
         dtRep026 = New DataTable
         dtRep027 = New DataTable
         dtRep010 = New DataTable
-        ' PdvSuc is emptied here. For report 99 its rows survive only in the copy made above.
+        ' PdvPrm and PdvSuc are emptied here. For report 99 their rows survive only in the copies
+        ' made above.
+        dtPdvPrm = New DataTable
         dtPdvSuc = New DataTable
         dtPdvIva = New DataTable
         dtPdvLoc = New DataTable

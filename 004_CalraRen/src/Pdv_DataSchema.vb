@@ -70,7 +70,7 @@ Partial Public Class Pdv_Data
         dtOpeIns = New DataTable
 
         ' The same GUID names a private extraction folder under mPathDocsPdv, which is deleted
-        ' again at the end of the method and in the Catch.
+        ' again at the end of the method, on a failed restore and in the Catch.
         Dim tmpRnd As String = Guid.NewGuid.ToString()
         Dim strRndDir As String = "tmpBD\" & tmpRnd & "\"
 
@@ -114,11 +114,13 @@ Partial Public Class Pdv_Data
                             End If
                         End If
                         ' GoTo jumps past the remaining branch. Every other path out of this block
-                        ' returns False.
+                        ' removes the extraction folder and returns False.
                         If bolStaAttach = True Then GoTo AttachOK
+                        Directory.Delete(mPathDocsPdv & strRndDir, True)
                         Return False
                         Exit Function
                     End If
+                    Directory.Delete(mPathDocsPdv & strRndDir, True)
                     Return False
                     Exit Function
                 Else
@@ -252,11 +254,11 @@ AttachOK:
                 mStrBDRepConn = "Server=" & mStrPdvSvrSQL & ";uid=" & uid & ";pwd=" & pwd & ";database=BDPdv;Connection Timeout=" & mIntSQLTimeOut
                 flg = "98"
 
-                ' VB array sizes give the upper index, so these arrays hold 8, 53 and 13 slots.
-                ' Slot 0 is never filled. Days run Monday = 1 to Sunday = 7, weeks 1 to 52, months
-                ' 1 to 12.
+                ' VB array sizes give the upper index, so these arrays hold 8, 55 and 13 slots.
+                ' Slot 0 is never filled. Days run Monday = 1 to Sunday = 7, weeks 1 to 54 (the
+                ' semanal section shows 1 to 52), months 1 to 12.
                 Dim arrTotImpStatsDsDiario(7) As Decimal
-                Dim arrTotImpStatsDsSemanal(52) As Decimal
+                Dim arrTotImpStatsDsSemanal(54) As Decimal
                 Dim arrTotImpStatsDsMensual(12) As Decimal
                 Dim lstNewDt As New List(Of String)
                 Dim newDiaVal As String
@@ -382,9 +384,8 @@ AttachOK:
                 intDiaMes = Now.Day
                 intDiaSem = CType(Now.DayOfWeek, Integer)
                 ' Weeks start on Monday, and week 1 is the week that holds January 1, so values
-                ' run from 1 to 53. For example, when January 1 is a Sunday, January 2 starts week
-                ' 2. Week 53 lies past the upper bound of arrTotImpStatsDsSemanal, and reads of it
-                ' end in the Catch blocks as 0.
+                ' run from 1 to 53, or 54 in a leap year that starts on a Sunday. For example, when
+                ' January 1 is a Sunday, January 2 starts week 2.
                 intSemYear = DatePart(DateInterval.WeekOfYear, Now, FirstDayOfWeek.Monday, FirstWeekOfYear.Jan1)
                 intMesYear = Now.Month
                 intDiaYear = Now.DayOfYear
@@ -611,7 +612,7 @@ AttachOK:
                         datVta.Rows.Add(newSemRow)
                     End If
 
-                    For inti = 1 To 52
+                    For inti = 1 To 54
                         For intj = 0 To davVta.Count - 1
                             If davVta(intj)("aSem") = inti Then
                                 Try
@@ -963,9 +964,9 @@ AttachOK:
 
                 newDiaVal = Format(dblVtaSecMensual, "##0.00").ToString & "|" _
                     & Format(dblStatsDsAnoCrdBan, "##0.00").ToString & "|" _
-                    & Format(dblStatsDsAnoAnt, "##0.0").ToString & "|" _
+                    & Format(dblStatsDsAnoAnt, "##0.00").ToString & "|" _
                     & Format(dblStatsDsAnoAnt2, "##0.00").ToString & "|" _
-                    & Format(dblStatsDsAnoAnt3, "##0.0").ToString
+                    & Format(dblStatsDsAnoAnt3, "##0.00").ToString
 
                 lstNewDt.Add(newDiaVal)
 
@@ -2532,10 +2533,9 @@ ORDER BY
                     ' row of dtPluMonExt. Nombre and Maximo come from columns 1 and 6 of its
                     ' PdvPlu row, and TipoCambio from column 1 of the PdvPrm row keyed '0001'.
                     ' These values therefore depend on the column order of SELECT *. dtPdvPrm only
-                    ' has columns when mIntSucSis is 1; otherwise this Select throws into the
-                    ' outer Catch. When 91102 exists, a PdvPrm row '0001' must exist too, or
-                    ' ComFac(0) throws.
-                    Dim ComFac As DataRow() = dtPdvPrm.Select("PdvPrm_Cve = '0001'")
+                    ' has columns when mIntSucSis is 1 and its read succeeded; otherwise, or
+                    ' without a row '0001', TipoCambio stays empty.
+                    Dim ComFac As DataRow() = If(dtPdvPrm.Columns.Contains("PdvPrm_Cve"), dtPdvPrm.Select("PdvPrm_Cve = '0001'"), New DataRow() {})
                     Dim newRow As DataRow = dtPluMonExt.NewRow()
 
                     ' "plu" finds the "PLU" column because DataTable matches column names without
@@ -2544,7 +2544,7 @@ ORDER BY
                     newRow("plu") = "91102"
                     If Plu91102.Count > 0 Then
                         newRow("Nombre") = Plu91102(0).Item(1)
-                        newRow("TipoCambio") = ComFac(0).Item(1)
+                        If ComFac.Length > 0 Then newRow("TipoCambio") = ComFac(0).Item(1)
                         newRow("Maximo") = Plu91102(0).Item(6)
                     End If
                     dtPluMonExt.Rows.InsertAt(newRow, 0)
