@@ -33,7 +33,7 @@ INSERT INTO PdvCta (PdvCta_Con, PdvCta_Per, PdvCta_StaAbi, PdvCta_Loc) VALUES (1
         Dim monday As Date = today.AddDays(-((today.DayOfWeek + 6) Mod 7))
         If monday.Year = today.Year AndAlso monday < today.AddDays(-1) Then sales(monday) = 200.5D
         If today.Month > 1 Then sales(New Date(today.Year, today.Month - 1, 10)) = 5000.75D
-        RunSql(dir & "BDAnv_000123_" & today.Year & ".db", {"004_CalraRen/sql/BDAnv.sql"}.Concat(
+        RunSql(dir & "BDAnv_000123_" & today.Year & ".db", {"CalraRen/sql/BDAnv.sql"}.Concat(
                sales.Select(Function(kv) "INSERT INTO AnvVtaTot VALUES ('" & kv.Key.ToString("yyyy-MM-dd") & " 00:00:00', " & kv.Value.ToString(Globalization.CultureInfo.InvariantCulture) & ")")).ToArray)
 
         Dim ds As DataSet = Nothing

@@ -3,7 +3,7 @@ Public Class GenRepUpTests
 
     ' Runs GenRepUp with the installer and a program that writes its arguments, and waits for them.
     Private Shared Function Update(ByVal installerRuns As Boolean, ByRef dir As String) As String
-        dir = CopyProgram("002_GenRepUp")
+        dir = CopyProgram("GenRepUp")
         WriteScript(dir & "inst.sh", "sleep 1; echo done > " & dir & "installed", installerRuns)
         WriteScript(dir & "prog.sh", "if [ -f " & dir & "installed ]; then echo installed; fi > " & dir & "args.tmp; echo ""$@"" >> " & dir & "args.tmp; mv " & dir & "args.tmp " & dir & "args", True)
         RunProgram(dir & "GenRepUp.exe", dir & "inst.sh " & dir & "prog.sh a b", dir)

@@ -2,7 +2,7 @@ Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
 ' GenerateRepsPDF, started under Mono as its users start it, on a reportsData table made from
-' 003_GenerateRepsPDF/sql and filled as the program that sends the reports fills it.
+' GenerateRepsPDF/sql and filled as the program that sends the reports fills it.
 Public Class GenerateRepsPdfTests
 
     ' A report as GetPdvBase64StringPDF reads it: variables (column 1 the branch, 2 the title, 3 the
@@ -40,7 +40,7 @@ Public Class GenerateRepsPdfTests
     ' The program's folder, holding its templates and logs, and the database of client 42 with branches 7 and 8.
     Private Shared Function Setup(ByRef db As String, ByVal ParamArray extra As JObject()) As String
         Dim dir As String = NewTempDir()
-        Dim prog As String = CopyProgram("003_GenerateRepsPDF", "DatSvrSQL", dir)
+        Dim prog As String = CopyProgram("GenerateRepsPDF", "DatSvrSQL", dir)
         Assert.True(ReadCFGJSONFile(True, prog & "PdvCfg.json", False).Result)
         Dim reports As New JArray(
             New JObject(New JProperty("reportid", 1), New JProperty("reportdata", Report("01",
@@ -55,7 +55,7 @@ Public Class GenerateRepsPdfTests
         Dim all As New JObject(New JProperty("cliente", "42"), New JProperty("sucursal", "7"), New JProperty("count", reports.Count), New JProperty("allReportsData", reports))
         Dim r98 As JObject = Report("98", Rows("data", "[{Descripcion: 'Centro', Plus: 12, Venta: 3000.75, Porcentaje: 100}]"))
         db = dir & "BDDat.db"
-        RunSql(db, "003_GenerateRepsPDF/sql/reportsData.sql",
+        RunSql(db, "GenerateRepsPDF/sql/reportsData.sql",
                "INSERT INTO reportsData (cliente, sucursal, descripcion, reportesDatosTemp, reportesDatos98Temp) VALUES " &
                "(42, '7', 'Mi Restaurante', '" & Pack(all) & "', '" & Pack(r98) & "'), (42, '8', 'Otra', '', '')")
         Return prog

@@ -31,7 +31,7 @@ Module Helpers
 
     ' The configuration: the sample with the given settings over it.
     Public Sub WriteConfig(ByVal file As String, ByVal ParamArray settings As String())
-        Dim cfg As JObject = JObject.Parse(IO.File.ReadAllText(Path.Combine(RepoRoot, "004_CalraRen", "src", "Libreria_32", "PdvCfg.json")))
+        Dim cfg As JObject = JObject.Parse(IO.File.ReadAllText(Path.Combine(RepoRoot, "CalraRen", "src", "Libreria_32", "PdvCfg.json")))
         For i As Integer = 0 To settings.Length - 1 Step 2
             cfg(settings(i)) = settings(i + 1)
         Next

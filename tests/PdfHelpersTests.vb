@@ -9,7 +9,7 @@ Public Class PdfHelpersTests
         Dim dir As String = NewTempDir()
         GenerateRepsPDF.Libreria_32.Vars.mPathDocsPdv = dir
         Directory.CreateDirectory(dir & "Reps/Rpt")
-        For Each f As String In Directory.GetFiles(Path.Combine(RepoRoot, "003_GenerateRepsPDF", "Reps", "Rpt"))
+        For Each f As String In Directory.GetFiles(Path.Combine(RepoRoot, "GenerateRepsPDF", "Reps", "Rpt"))
             File.Copy(f, dir & "Reps/Rpt/" & Path.GetFileName(f))
         Next
         For Each field As String() In {New String() {"GenRepLogger", "GAppender"}, New String() {"UUID", "u1"}}

@@ -1,6 +1,6 @@
 Imports Newtonsoft.Json
 
-' Pdv_Data as the web host calls it, on databases made from the schemas in 004_CalraRen/sql.
+' Pdv_Data as the web host calls it, on databases made from the schemas in CalraRen/sql.
 Public Class PdvDataTests
 
     Const Vec0 As String = "00000000000000000000000000000000000000000000000000"
@@ -40,7 +40,7 @@ INSERT INTO PdvPag (PdvPag_Con, PdvPag_Ptr, PdvPag_Loc, PdvPag_Plu, PdvPag_NomL,
     ' beside CalraRen.dll pointing at it.
     Public Shared Function NewServer(ByVal ParamArray sql As String()) As String
         Dim dir As String = NewTempDir()
-        RunSql(dir & "BDPdv.db", {"004_CalraRen/sql/BDPdv.sql"}.Concat(sql).ToArray)
+        RunSql(dir & "BDPdv.db", {"CalraRen/sql/BDPdv.sql"}.Concat(sql).ToArray)
         WriteConfig(BinDir & "PdvCfg.json", "PathDocsPdv", dir, "PathDocs", dir, "PdvSvrSQL", dir, "AnvSvrSQL", dir,
                     "OpeSvrSQL", dir, "AnvLic", "000999", "SierraBDBakPath", dir & "Respaldos\", "SierraBDBakCsPath", dir & "RespaldosCs\")
         Return dir

@@ -9,7 +9,7 @@ Public Class WideLoadTests
     <Fact>
     Public Sub WideLoad_GivesCategoriesCurrenciesAndOpeTables()
         Dim dir As String = PdvDataTests.NewServer(PdvDataTests.Seed)
-        RunSql(dir & "BDOpe.db", "004_CalraRen/sql/BDOpe.sql",
+        RunSql(dir & "BDOpe.db", "CalraRen/sql/BDOpe.sql",
                "INSERT INTO OpeRec (OpeRec_Cve, OpeRec_Des) VALUES ('R1', 'Salsa');
                 INSERT INTO OpeIns (OpeIns_Cve, OpeIns_Des) VALUES ('I1', 'Tomate');
                 INSERT INTO OpeCdx (OpeCdx_Con, OpeCdx_Cve, OpeCdx_Ins, OpeCdx_Vol) VALUES ('R1', '1', 'I1', 2.5);")
@@ -77,7 +77,7 @@ Public Class WideLoadTests
         Dim dir As String = PdvDataTests.NewServer(PdvDataTests.Seed)
         ' The backup of the 15th: a BDPdv file whose branch is another, zipped under <folder><yyyy>.
         Dim bk As String = NewTempDir()
-        RunSql(bk & "BDPdv.mdf", "004_CalraRen/sql/BDPdv.sql", "INSERT INTO PdvSuc VALUES ('002', 'Respaldo');")
+        RunSql(bk & "BDPdv.mdf", "CalraRen/sql/BDPdv.sql", "INSERT INTO PdvSuc VALUES ('002', 'Respaldo');")
         Directory.CreateDirectory(dir & "Respaldos/2026")
         Using p As Process = Process.Start(New ProcessStartInfo("7za", "a -tzip " & dir & "Respaldos/2026/BK20261215.zip " & bk & "BDPdv.mdf") With {.UseShellExecute = False, .RedirectStandardOutput = True})
             p.StandardOutput.ReadToEnd()
