@@ -33,13 +33,13 @@ Partial Public Class Pdv_Data
     Dim davVta As New DataView
     Dim dasVta As New DataSet
     Dim datVta As New DataTable
-    Dim dt1 As New DataTable
-    Dim dt2 As New DataTable
-    Dim dt3 As New DataTable
-    Dim dt4 As New DataTable
-    Dim dt5 As New DataTable
-    Dim dt6 As New DataTable
-    Dim dt7 As New DataTable
+    Dim dtDiario As New DataTable
+    Dim dtSemanal As New DataTable
+    Dim dtUltimas4Semanas As New DataTable
+    Dim dtMensual As New DataTable
+    Dim dtComensales As New DataTable
+    Dim dtResumen As New DataTable
+    Dim dtAnual As New DataTable
     Dim dtPluMonExt As New DataTable
     Dim dtSuperCat As New DataTable
     Dim dtCat As New DataTable
@@ -173,13 +173,13 @@ Partial Public Class Pdv_Data
         davVta = New DataView
         dasVta = New DataSet
         datVta = New DataTable
-        dt1 = New DataTable
-        dt2 = New DataTable
-        dt3 = New DataTable
-        dt4 = New DataTable
-        dt5 = New DataTable
-        dt6 = New DataTable
-        dt7 = New DataTable
+        dtDiario = New DataTable
+        dtSemanal = New DataTable
+        dtUltimas4Semanas = New DataTable
+        dtMensual = New DataTable
+        dtComensales = New DataTable
+        dtResumen = New DataTable
+        dtAnual = New DataTable
         dtPdvCta = New DataTable
         dtPdvCdx = New DataTable
         dtPdvPag = New DataTable
@@ -205,20 +205,20 @@ Partial Public Class Pdv_Data
         If repNum = "99" Then 'diario
             ' Table names become the keys in the JSON sent out, and the order of Add sets their
             ' order there.
-            dt1.TableName = "diario"
-            dt2.TableName = "semanal"
-            dt3.TableName = "ultimas4semanas"
-            dt4.TableName = "mensual"
-            dt5.TableName = "comensales"
-            dt6.TableName = "resumen"
-            dt7.TableName = "anual"
-            dsPdvDta.Tables.Add(dt1)
-            dsPdvDta.Tables.Add(dt2)
-            dsPdvDta.Tables.Add(dt3)
-            dsPdvDta.Tables.Add(dt4)
-            dsPdvDta.Tables.Add(dt5)
-            dsPdvDta.Tables.Add(dt6)
-            dsPdvDta.Tables.Add(dt7)
+            dtDiario.TableName = "diario"
+            dtSemanal.TableName = "semanal"
+            dtUltimas4Semanas.TableName = "ultimas4semanas"
+            dtMensual.TableName = "mensual"
+            dtComensales.TableName = "comensales"
+            dtResumen.TableName = "resumen"
+            dtAnual.TableName = "anual"
+            dsPdvDta.Tables.Add(dtDiario)
+            dsPdvDta.Tables.Add(dtSemanal)
+            dsPdvDta.Tables.Add(dtUltimas4Semanas)
+            dsPdvDta.Tables.Add(dtMensual)
+            dsPdvDta.Tables.Add(dtComensales)
+            dsPdvDta.Tables.Add(dtResumen)
+            dsPdvDta.Tables.Add(dtAnual)
             dtPdvPrmTmp.TableName = "PdvPrm"
             dsPdvDta.Tables.Add(dtPdvPrmTmp)
             dtPdvSucTmp.TableName = "PdvSuc"

@@ -32,13 +32,13 @@ Partial Public Class Pdv_Data
         davVta = New DataView
         dasVta = New DataSet
         datVta = New DataTable
-        dt1 = New DataTable
-        dt2 = New DataTable
-        dt3 = New DataTable
-        dt4 = New DataTable
-        dt5 = New DataTable
-        dt6 = New DataTable
-        dt7 = New DataTable
+        dtDiario = New DataTable
+        dtSemanal = New DataTable
+        dtUltimas4Semanas = New DataTable
+        dtMensual = New DataTable
+        dtComensales = New DataTable
+        dtResumen = New DataTable
+        dtAnual = New DataTable
         dtPdvCta = New DataTable
         dtPdvCdx = New DataTable
         dtPdvPag = New DataTable
@@ -261,7 +261,7 @@ AttachOK:
                 Dim arrTotImpStatsDsSemanal(54) As Decimal
                 Dim arrTotImpStatsDsMensual(12) As Decimal
                 Dim lstNewDt As New List(Of String)
-                Dim newDiaVal As String
+                Dim newDtVal As String
 
                 'Todas las Ventas
                 Dim intDiaSem As Integer
@@ -460,8 +460,8 @@ AttachOK:
                 blnBdAnvExist = CheckDatabaseExists(strSvrAnv, strBkAnv)
                 ' If the derived BDAnv database is missing, the lookup retries with the preset
                 ' server and license for the current year. mStrBDAnvConn is rebuilt only when that
-                ' fallback exists. If neither exists, the history sections are skipped. dt1 to dt4
-                ' then stay the empty tables made at the top, and PdvWeb.dat gets only the
+                ' fallback exists. If neither exists, the history sections are skipped. dtDiario to
+                ' dtMensual then stay the empty tables made at the top, and PdvWeb.dat gets only the
                 ' comensales, resumen and anual lines, each moved up four positions.
                 If blnBdAnvExist = False Then
                     strSvrAnv = mStrAnvSvrSQL
@@ -473,8 +473,8 @@ AttachOK:
                     End If
                 End If
 
-                ' AnvVtaTot supplies one stored total per day; everything until the Else fills dt1
-                ' to dt4 and pPer1 to pPer3 and pPer5.
+                ' AnvVtaTot supplies one stored total per day; everything until the Else fills
+                ' dtDiario to dtMensual and pPer1 to pPer3 and pPer5.
                 If blnBdAnvExist = True Then
                     strSQLQuery = "SELECT AnvVtaTot_Importe AS aImp, DAY(AnvVtaTot_Fecha) AS aDia, { fn DAYOFYEAR(AnvVtaTot_Fecha) } AS aDiaAno FROM AnvVtaTot"
 
@@ -559,27 +559,27 @@ AttachOK:
                     End Try
 
                     'Sección Diaria
-                    newDiaVal = ""
-                    dt1 = New DataTable
+                    newDtVal = ""
+                    dtDiario = New DataTable
                     For inti = 1 To 7 Step 1
-                        dt1.Columns.Add("d" & inti.ToString, GetType(Decimal))
+                        dtDiario.Columns.Add("d" & inti.ToString, GetType(Decimal))
                     Next
 
-                    Dim dtRow1 = dt1.NewRow()
+                    Dim dtRowDiario = dtDiario.NewRow()
 
                     For inti = 1 To 7 Step 1
-                        dtRow1("d" & inti) = Decimal.Round(arrTotImpStatsDsDiario(inti), 2)
+                        dtRowDiario("d" & inti) = Decimal.Round(arrTotImpStatsDsDiario(inti), 2)
                         ' "##0.00" gives at least one integer digit and two decimals, with no
                         ' grouping; VB Format uses the current culture's decimal separator. Fields
                         ' are joined with "|" in column order.
-                        newDiaVal = newDiaVal & Format(arrTotImpStatsDsDiario(inti), "##0.00").ToString
-                        If inti <> 7 Then newDiaVal = newDiaVal & "|"
+                        newDtVal = newDtVal & Format(arrTotImpStatsDsDiario(inti), "##0.00").ToString
+                        If inti <> 7 Then newDtVal = newDtVal & "|"
                     Next
 
-                    dt1.Rows.Add(dtRow1)
+                    dtDiario.Rows.Add(dtRowDiario)
                     ' Each section adds one line to lstNewDt. PdvWeb.dat lists them in this order:
                     ' diario, semanal, ultimas4semanas, mensual, comensales, resumen, anual.
-                    lstNewDt.Add(newDiaVal)
+                    lstNewDt.Add(newDtVal)
 
                     ' SET DATEFIRST 1 makes SQL Server count weeks from Monday, with week 1
                     ' holding January 1, the same rule as the DatePart call above. Change both
@@ -660,31 +660,31 @@ AttachOK:
                     End Try
 
                     'Sección Semanal
-                    dt2 = New DataTable
+                    dtSemanal = New DataTable
                     For inti = 1 To 52 Step 1
-                        dt2.Columns.Add("s" & inti.ToString, GetType(Decimal))
+                        dtSemanal.Columns.Add("s" & inti.ToString, GetType(Decimal))
                     Next
 
-                    Dim dtRow2 = dt2.NewRow()
-                    newDiaVal = ""
+                    Dim dtRowSemanal = dtSemanal.NewRow()
+                    newDtVal = ""
 
                     For inti = 1 To 52 Step 1
-                        dtRow2("s" & inti) = Decimal.Round(arrTotImpStatsDsSemanal(inti), 2)
-                        newDiaVal = newDiaVal & Format(arrTotImpStatsDsSemanal(inti), "##0.00").ToString
-                        If inti <> 52 Then newDiaVal = newDiaVal & "|"
+                        dtRowSemanal("s" & inti) = Decimal.Round(arrTotImpStatsDsSemanal(inti), 2)
+                        newDtVal = newDtVal & Format(arrTotImpStatsDsSemanal(inti), "##0.00").ToString
+                        If inti <> 52 Then newDtVal = newDtVal & "|"
                     Next
 
-                    dt2.Rows.Add(dtRow2)
-                    lstNewDt.Add(newDiaVal)
+                    dtSemanal.Rows.Add(dtRowSemanal)
+                    lstNewDt.Add(newDtVal)
                     'Sección Semanal
 
                     'Sección ultimas4semanas
-                    newDiaVal = ""
-                    dt3 = New DataTable
+                    newDtVal = ""
+                    dtUltimas4Semanas = New DataTable
                     For inti = 1 To 4 Step 1
-                        dt3.Columns.Add("u" & inti.ToString, GetType(Decimal))
+                        dtUltimas4Semanas.Columns.Add("u" & inti.ToString, GetType(Decimal))
                     Next
-                    Dim dtRow3 = dt3.NewRow()
+                    Dim dtRowUltimas4Semanas = dtUltimas4Semanas.NewRow()
                     ' u1 to u4 hold weeks intSemYear-3 through intSemYear, oldest first; in week
                     ' 10 they are weeks 7, 8, 9 and 10. In weeks 1 to 3 the early slots read index
                     ' 0, which is always 0, or a negative index that throws and becomes 0.
@@ -695,14 +695,14 @@ AttachOK:
                         Catch ex As Exception
                             dblVSVM12 = 0
                         End Try
-                        dtRow3("u" & inti) = Decimal.Round(dblVSVM12, 2)
-                        newDiaVal = newDiaVal & Format(dblVSVM12, "##0.00").ToString
-                        If inti <> 4 Then newDiaVal = newDiaVal & "|"
+                        dtRowUltimas4Semanas("u" & inti) = Decimal.Round(dblVSVM12, 2)
+                        newDtVal = newDtVal & Format(dblVSVM12, "##0.00").ToString
+                        If inti <> 4 Then newDtVal = newDtVal & "|"
                         intj -= 1
                     Next
 
-                    dt3.Rows.Add(dtRow3)
-                    lstNewDt.Add(newDiaVal)
+                    dtUltimas4Semanas.Rows.Add(dtRowUltimas4Semanas)
+                    lstNewDt.Add(newDtVal)
 
                     strSQLQuery = "SELECT SUM(AnvVtaTot_Importe) AS aImp, MONTH(AnvVtaTot_Fecha) AS aMes FROM  AnvVtaTot GROUP BY MONTH(AnvVtaTot_Fecha)"
                     Using cnn0SierraSvr As New SqlConnection(mStrBDAnvConn)
@@ -776,13 +776,13 @@ AttachOK:
                     End Try
 
                     'Sección mensual
-                    newDiaVal = ""
+                    newDtVal = ""
                     dblVtaSecMensual = 0
-                    dt4 = New DataTable
+                    dtMensual = New DataTable
                     For inti = 1 To 12 Step 1
-                        dt4.Columns.Add("m" & inti.ToString, GetType(Decimal))
+                        dtMensual.Columns.Add("m" & inti.ToString, GetType(Decimal))
                     Next
-                    Dim dtRow4 = dt4.NewRow()
+                    Dim dtRowMensual = dtMensual.NewRow()
                     ' dblVtaSecMensual adds up the stored monthly totals from AnvVtaTot, without
                     ' the live figure folded into the current month, so today's total is added
                     ' only once after the loop. Example: stored months summing to 50,000 plus
@@ -800,14 +800,14 @@ AttachOK:
                             dblVSVM12 = 0
                         End Try
                         dblVtaSecMensual = dblVtaSecMensual + dblVSVM12
-                        dtRow4("m" & inti) = Decimal.Round(arrTotImpStatsDsMensual(inti), 2)
-                        newDiaVal = newDiaVal & Format(arrTotImpStatsDsMensual(inti), "##0.00").ToString
-                        If inti <> 12 Then newDiaVal = newDiaVal & "|"
+                        dtRowMensual("m" & inti) = Decimal.Round(arrTotImpStatsDsMensual(inti), 2)
+                        newDtVal = newDtVal & Format(arrTotImpStatsDsMensual(inti), "##0.00").ToString
+                        If inti <> 12 Then newDtVal = newDtVal & "|"
                     Next
 
                     dblVtaSecMensual = dblVtaSecMensual + dblStatsDsDiario
-                    dt4.Rows.Add(dtRow4)
-                    lstNewDt.Add(newDiaVal)
+                    dtMensual.Rows.Add(dtRowMensual)
+                    lstNewDt.Add(newDtVal)
 
                     Try
                         ' pPer5 compares that running total with PdvPrm column 80. It stays 0 when
@@ -903,26 +903,26 @@ AttachOK:
                 End Try
 
                 'Sección Comensales
-                newDiaVal = ""
-                dt5 = New DataTable
+                newDtVal = ""
+                dtComensales = New DataTable
                 For inti = 1 To 4 Step 1
-                    dt5.Columns.Add("c" & inti.ToString, GetType(Decimal))
+                    dtComensales.Columns.Add("c" & inti.ToString, GetType(Decimal))
                 Next
-                Dim dtRow5 = dt5.NewRow()
-                dtRow5(0) = intCtasCerradas
-                dtRow5(1) = intCtasAbiertas
-                dtRow5(2) = intStatsDSPer4
-                dtRow5(3) = Decimal.Round(pPer4, 2)
+                Dim dtRowComensales = dtComensales.NewRow()
+                dtRowComensales(0) = intCtasCerradas
+                dtRowComensales(1) = intCtasAbiertas
+                dtRowComensales(2) = intStatsDSPer4
+                dtRowComensales(3) = Decimal.Round(pPer4, 2)
                 ' The file line shows pPer4 with one decimal, while the table keeps two.
-                newDiaVal = intCtasCerradas.ToString & "|" & intCtasAbiertas.ToString & "|" & intStatsDSPer4.ToString & "|" & Format(pPer4, "##0.0").ToString
-                dt5.Rows.Add(dtRow5)
-                lstNewDt.Add(newDiaVal)
+                newDtVal = intCtasCerradas.ToString & "|" & intCtasAbiertas.ToString & "|" & intStatsDSPer4.ToString & "|" & Format(pPer4, "##0.0").ToString
+                dtComensales.Rows.Add(dtRowComensales)
+                lstNewDt.Add(newDtVal)
 
                 'Sección Resumen
-                newDiaVal = ""
+                newDtVal = ""
                 ' The resumen fields are: daily total, pPer1, week, pPer2, month, pPer3, running
-                ' year total, pPer5. dt6 columns r1 to r8 follow the same order.
-                newDiaVal = Format(dblStatsDsDiario, "##0.00").ToString & "|" _
+                ' year total, pPer5. dtResumen columns r1 to r8 follow the same order.
+                newDtVal = Format(dblStatsDsDiario, "##0.00").ToString & "|" _
                     & Format(pPer1, "##0.0").ToString & "|" _
                     & Format(dblStatsDsSemanal, "##0.00").ToString & "|" _
                     & Format(pPer2, "##0.0").ToString & "|" _
@@ -931,60 +931,60 @@ AttachOK:
                     & Format(dblVtaSecMensual, "##0.00").ToString & "|" _
                     & Format(pPer5, "##0.0").ToString
 
-                dt6 = New DataTable
+                dtResumen = New DataTable
                 For inti = 1 To 8 Step 1
-                    dt6.Columns.Add("r" & inti.ToString, GetType(Decimal))
+                    dtResumen.Columns.Add("r" & inti.ToString, GetType(Decimal))
                 Next
-                Dim dtRow6 = dt6.NewRow()
+                Dim dtRowResumen = dtResumen.NewRow()
 
-                dtRow6(0) = Decimal.Round(dblStatsDsDiario, 2)
-                dtRow6(1) = Decimal.Round(pPer1, 2)
-                dtRow6(2) = Decimal.Round(dblStatsDsSemanal, 2)
-                dtRow6(3) = Decimal.Round(pPer2, 2)
-                dtRow6(4) = Decimal.Round(dblStatsDsMensual, 2)
-                dtRow6(5) = Decimal.Round(pPer3, 2)
-                dtRow6(6) = Decimal.Round(dblVtaSecMensual, 2)
-                dtRow6(7) = Decimal.Round(pPer5, 2)
-                dt6.Rows.Add(dtRow6)
-                lstNewDt.Add(newDiaVal)
+                dtRowResumen(0) = Decimal.Round(dblStatsDsDiario, 2)
+                dtRowResumen(1) = Decimal.Round(pPer1, 2)
+                dtRowResumen(2) = Decimal.Round(dblStatsDsSemanal, 2)
+                dtRowResumen(3) = Decimal.Round(pPer2, 2)
+                dtRowResumen(4) = Decimal.Round(dblStatsDsMensual, 2)
+                dtRowResumen(5) = Decimal.Round(pPer3, 2)
+                dtRowResumen(6) = Decimal.Round(dblVtaSecMensual, 2)
+                dtRowResumen(7) = Decimal.Round(pPer5, 2)
+                dtResumen.Rows.Add(dtRowResumen)
+                lstNewDt.Add(newDtVal)
 
                 'Sección Anual
-                dt7 = New DataTable
+                dtAnual = New DataTable
                 For inti = 0 To 4 Step 1
-                    dt7.Columns.Add("a" & inti.ToString, GetType(Decimal))
+                    dtAnual.Columns.Add("a" & inti.ToString, GetType(Decimal))
                 Next
 
-                Dim dtRow7 = dt7.NewRow()
-                dtRow7(0) = Decimal.Round(dblVtaSecMensual, 2)
-                dtRow7(1) = Decimal.Round(dblStatsDsAnoCrdBan, 2)
-                dtRow7(2) = Decimal.Round(dblStatsDsAnoAnt, 2)
-                dtRow7(3) = Decimal.Round(dblStatsDsAnoAnt2, 2)
-                dtRow7(4) = Decimal.Round(dblStatsDsAnoAnt3, 2)
-                dt7.Rows.Add(dtRow7)
+                Dim dtRowAnual = dtAnual.NewRow()
+                dtRowAnual(0) = Decimal.Round(dblVtaSecMensual, 2)
+                dtRowAnual(1) = Decimal.Round(dblStatsDsAnoCrdBan, 2)
+                dtRowAnual(2) = Decimal.Round(dblStatsDsAnoAnt, 2)
+                dtRowAnual(3) = Decimal.Round(dblStatsDsAnoAnt2, 2)
+                dtRowAnual(4) = Decimal.Round(dblStatsDsAnoAnt3, 2)
+                dtAnual.Rows.Add(dtRowAnual)
 
-                newDiaVal = Format(dblVtaSecMensual, "##0.00").ToString & "|" _
+                newDtVal = Format(dblVtaSecMensual, "##0.00").ToString & "|" _
                     & Format(dblStatsDsAnoCrdBan, "##0.00").ToString & "|" _
                     & Format(dblStatsDsAnoAnt, "##0.00").ToString & "|" _
                     & Format(dblStatsDsAnoAnt2, "##0.00").ToString & "|" _
                     & Format(dblStatsDsAnoAnt3, "##0.00").ToString
 
-                lstNewDt.Add(newDiaVal)
+                lstNewDt.Add(newDtVal)
 
-                dt1.TableName = "diario"
-                dt2.TableName = "semanal"
-                dt3.TableName = "ultimas4semanas"
-                dt4.TableName = "mensual"
-                dt5.TableName = "comensales"
-                dt6.TableName = "resumen"
-                dt7.TableName = "anual"
+                dtDiario.TableName = "diario"
+                dtSemanal.TableName = "semanal"
+                dtUltimas4Semanas.TableName = "ultimas4semanas"
+                dtMensual.TableName = "mensual"
+                dtComensales.TableName = "comensales"
+                dtResumen.TableName = "resumen"
+                dtAnual.TableName = "anual"
 
-                dsPdvDta.Tables.Add(dt1)
-                dsPdvDta.Tables.Add(dt2)
-                dsPdvDta.Tables.Add(dt3)
-                dsPdvDta.Tables.Add(dt4)
-                dsPdvDta.Tables.Add(dt5)
-                dsPdvDta.Tables.Add(dt6)
-                dsPdvDta.Tables.Add(dt7)
+                dsPdvDta.Tables.Add(dtDiario)
+                dsPdvDta.Tables.Add(dtSemanal)
+                dsPdvDta.Tables.Add(dtUltimas4Semanas)
+                dsPdvDta.Tables.Add(dtMensual)
+                dsPdvDta.Tables.Add(dtComensales)
+                dsPdvDta.Tables.Add(dtResumen)
+                dsPdvDta.Tables.Add(dtAnual)
 
                 dtPdvPrm.TableName = "PdvPrm"
                 dsPdvDta.Tables.Add(dtPdvPrm)
@@ -1810,13 +1810,13 @@ select * from INFORMATION_SCHEMA.COLUMNS where
                     End Using
 
                     'Join PdvSku y PdvPlu
-                    Dim strtTempFieldsJColsOc As String = String.Empty
-                    Dim strtTempFieldsJColsO As String = String.Empty
-                    Dim strtTempFieldsJO As String = String.Empty
+                    Dim strColsCdx As String = String.Empty
+                    Dim strColsCdxJoined As String = String.Empty
+                    Dim strJoinsCdx As String = String.Empty
 
                     ' These are the trailing fields for every tier except the last; there the IEPS
                     ' code and rate are constants rather than looked up.
-                    strtTempFieldsJColsO = "
+                    strColsCdxJoined = "
 	Abr.PdvEmp_Sta AS PdvCdx_AbrSta,
 	Plu.PdvPlu_Pre1 AS PdvCdx_PluPre1,
 	Plu.PdvPlu_Tab AS PdvCdx_PluTab,
@@ -1851,7 +1851,7 @@ select * from INFORMATION_SCHEMA.COLUMNS where
                     ' example, a database that has five of them takes the "Is < 6" branch.
                     Select Case dtExistsColsCdx.Rows.Count
                         Case Is < 4
-                            strtTempFieldsJColsOc = "
+                            strColsCdx = "
 	'0' AS PdvCdx_TabIva,
 	CAST(0 AS DECIMAL) AS PdvCdx_SubCalc,
 	CAST(0 AS DECIMAL) AS PdvCdx_IvaCalc,
@@ -1874,7 +1874,7 @@ select * from INFORMATION_SCHEMA.COLUMNS where
 	'' AS PdvCdx_AutDsc,
 	CAST(0 AS DECIMAL) AS PdvCdx_IepsCalc,"
                         Case Is < 6
-                            strtTempFieldsJColsOc = "
+                            strColsCdx = "
 	PdvCdx.PdvCdx_TabIva,
 	PdvCdx.PdvCdx_SubCalc,
 	PdvCdx.PdvCdx_IvaCalc,
@@ -1897,7 +1897,7 @@ select * from INFORMATION_SCHEMA.COLUMNS where
 	'' AS PdvCdx_AutDsc,
 	CAST(0 AS DECIMAL) AS PdvCdx_IepsCalc,"
                         Case Is < 7
-                            strtTempFieldsJColsOc = "
+                            strColsCdx = "
 	PdvCdx.PdvCdx_TabIva,
 	PdvCdx.PdvCdx_SubCalc,
 	PdvCdx.PdvCdx_IvaCalc,
@@ -1920,7 +1920,7 @@ select * from INFORMATION_SCHEMA.COLUMNS where
 	PdvCdx_AutDsc,
 	CAST(0 AS DECIMAL) AS PdvCdx_IepsCalc,"
                         Case Else
-                            strtTempFieldsJColsOc = "
+                            strColsCdx = "
 	PdvCdx.PdvCdx_TabIva,
 	PdvCdx.PdvCdx_SubCalc,
 	PdvCdx.PdvCdx_IvaCalc,
@@ -1942,7 +1942,7 @@ select * from INFORMATION_SCHEMA.COLUMNS where
 	PdvCdx_DscPlu,
 	PdvCdx_AutDsc,
 	PdvCdx_IepsCalc,"
-                            strtTempFieldsJColsO = "
+                            strColsCdxJoined = "
 	Abr.PdvEmp_Sta AS PdvCdx_AbrSta,
 	Plu.PdvPlu_Pre1 AS PdvCdx_PluPre1,
 	Plu.PdvPlu_Tab AS PdvCdx_PluTab,
@@ -1972,7 +1972,7 @@ select * from INFORMATION_SCHEMA.COLUMNS where
                             ' Only the full tier joins PdvIeps, keyed on characters 99 and 100 of
                             ' PdvSku_Vec. The other tiers return an empty IEPS code and a zero
                             ' rate under the same column names.
-                            strtTempFieldsJO = "LEFT JOIN dbo.PdvIeps ON SUBSTRING ( Sku.PdvSku_Vec, 99, 2) = PdvIeps.PdvIeps_Cve"
+                            strJoinsCdx = "LEFT JOIN dbo.PdvIeps ON SUBSTRING ( Sku.PdvSku_Vec, 99, 2) = PdvIeps.PdvIeps_Cve"
                     End Select
 
                     ' String.Format fills three slots. {0} must end with a comma. {1} must not,
@@ -2032,7 +2032,7 @@ FROM
 WHERE
 	PdvCdx_Loc LIKE @Loc
 ORDER BY
-	PdvCdx_Cve ASC", strtTempFieldsJColsOc, strtTempFieldsJColsO, strtTempFieldsJO)
+	PdvCdx_Cve ASC", strColsCdx, strColsCdxJoined, strJoinsCdx)
                 End If
 
                 flg = "01,10,11....  PdvCdx"

@@ -40,7 +40,7 @@ Module MainGenerateReportsPDF
         Dim start As DateTime = DateTime.UtcNow
         Dim InsData As New DataTable
         Dim ReportsData As New DataTable
-        Dim strReportsDatos98 As String
+        Dim strReportsDatos As String
 
         Dim cReportsData As New ReportsResponse
         Dim rReportsData98 As New ReportsResponse
@@ -246,7 +246,7 @@ Module MainGenerateReportsPDF
                 ' reportesDatosTemp holds every report except 98, which is stored in its own
                 ' column. descripcion from the same row becomes the company name in every report
                 ' header.
-                strReportsDatos98 = ReportsData(0)("reportesDatosTemp")
+                strReportsDatos = ReportsData(0)("reportesDatosTemp")
 
                 ' The read chain is the exact reverse of the write chain further down: decrypt,
                 ' Base64-decode, decompress, then JSON. Changing one side without the other makes
@@ -254,7 +254,7 @@ Module MainGenerateReportsPDF
                 Dim ReportsDataString = SubsFunc_Generic.DecompressString(
                     Convert.FromBase64String(
                         AesEncryption.Decrypt_CBC(
-                        strReportsDatos98)))
+                        strReportsDatos)))
 
                 Dim AllReportsData As New AllReportsResponseSwagger
                 Dim LstAllReportsData As New List(Of AllReportsDataSwagger)
@@ -606,13 +606,13 @@ UPDATE reportsData Set reportesDatos98 = @reportesDatos98 WHERE cliente = @clien
 
                                 ' The value comes from the SELECT 1 or SELECT 0 in the batch, not
                                 ' from a row count.
-                                Dim intRowsAffected As Integer = CInt(.ExecuteScalar)
+                                Dim intInserted As Integer = CInt(.ExecuteScalar)
 
                                 .Parameters.Clear()
 
                                 ' The Integer converts implicitly to Boolean, so any nonzero value
                                 ' means a new row was inserted.
-                                If intRowsAffected Then
+                                If intInserted Then
                                     If debuglog Then
                                         GenRepLogger.Debug("Nuevos Reportes Insertados en MSSQL,  cliente: " & cliente & " // sucursal: " & sucursal)
                                     End If
