@@ -165,10 +165,8 @@ Partial Public Class Pdv_Data
         dsPdvDta = New DataSet
         ' A DataTable can belong to only one DataSet. The copies have none, so report 99 can add
         ' them to the new dataset.
-        Dim dtPdvPrmTmp As New DataTable
-        Dim dtPdvSucTmp As New DataTable
-        dtPdvPrmTmp = dtPdvPrm.Copy
-        dtPdvSucTmp = dtPdvSuc.Copy
+        Dim dtPdvPrmTmp As DataTable = dtPdvPrm.Copy
+        Dim dtPdvSucTmp As DataTable = dtPdvSuc.Copy
         'clean datatables
         davVta = New DataView
         dasVta = New DataSet
@@ -270,7 +268,7 @@ Partial Public Class Pdv_Data
         Dim pdvData = Await GetPdvData(repNum)
 
         ' datasetPdv ends up as a base64 string inside this second JSON layer.
-        dataString = JsonConvert.SerializeObject(pdvData, Newtonsoft.Json.Formatting.Indented).ToString
+        dataString = JsonConvert.SerializeObject(pdvData, Newtonsoft.Json.Formatting.Indented)
         Return dataString
     End Function
 
@@ -299,7 +297,7 @@ Partial Public Class Pdv_Data
         End If
 
         ' The client has to base64-decode and then decompress to get the dataset JSON.
-        dataString = Convert.ToBase64String(CompressString(jsonString).ToArray)
+        dataString = Convert.ToBase64String(CompressString(jsonString))
         response.datasetPdv = dataString
         response.status = "200"
         sw.Stop()

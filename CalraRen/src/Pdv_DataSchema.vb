@@ -220,7 +220,7 @@ AttachOK:
                 ' When this is 1, the preset server, license and database replace the values from
                 ' PdvPrm. Otherwise the BDAnv name is built from the license and the current year;
                 ' for example, license "000999" gives "BDAnv_000999_" followed by the year.
-                If mIntReportsSucBdPdv = CDbl("1") Then
+                If mIntReportsSucBdPdv = 1 Then
                     strSvrAnv = mStrAnvSvrSQL
                     strVecLic = mStrAnvLic
                     strBkAnv = mStrBDAnv
@@ -488,7 +488,6 @@ AttachOK:
 
                                 datVta = dasVta.Tables("tblVta")
                                 If Not dasVta Is Nothing Then
-                                    davVta = New DataView
                                     davVta = dasVta.Tables("tblVta").DefaultView
                                 End If
                             End Using
@@ -572,7 +571,7 @@ AttachOK:
                         ' "##0.00" gives at least one integer digit and two decimals, with no
                         ' grouping; VB Format uses the current culture's decimal separator. Fields
                         ' are joined with "|" in column order.
-                        newDtVal = newDtVal & Format(arrTotImpStatsDsDiario(inti), "##0.00").ToString
+                        newDtVal = newDtVal & Format(arrTotImpStatsDsDiario(inti), "##0.00")
                         If inti <> 7 Then newDtVal = newDtVal & "|"
                     Next
 
@@ -596,7 +595,6 @@ AttachOK:
 
                                 datVta = dasVta.Tables("tblVta")
                                 If Not dasVta Is Nothing Then
-                                    davVta = New DataView
                                     davVta = dasVta.Tables("tblVta").DefaultView
                                 End If
                             End Using
@@ -670,7 +668,7 @@ AttachOK:
 
                     For inti = 1 To 52 Step 1
                         dtRowSemanal("s" & inti) = Decimal.Round(arrTotImpStatsDsSemanal(inti), 2)
-                        newDtVal = newDtVal & Format(arrTotImpStatsDsSemanal(inti), "##0.00").ToString
+                        newDtVal = newDtVal & Format(arrTotImpStatsDsSemanal(inti), "##0.00")
                         If inti <> 52 Then newDtVal = newDtVal & "|"
                     Next
 
@@ -696,7 +694,7 @@ AttachOK:
                             dblVSVM12 = 0
                         End Try
                         dtRowUltimas4Semanas("u" & inti) = Decimal.Round(dblVSVM12, 2)
-                        newDtVal = newDtVal & Format(dblVSVM12, "##0.00").ToString
+                        newDtVal = newDtVal & Format(dblVSVM12, "##0.00")
                         If inti <> 4 Then newDtVal = newDtVal & "|"
                         intj -= 1
                     Next
@@ -715,7 +713,6 @@ AttachOK:
 
                                 datVta = dasVta.Tables("tblVta")
                                 If Not dasVta Is Nothing Then
-                                    davVta = New DataView
                                     davVta = dasVta.Tables("tblVta").DefaultView
                                 End If
                             End Using
@@ -801,7 +798,7 @@ AttachOK:
                         End Try
                         dblVtaSecMensual = dblVtaSecMensual + dblVSVM12
                         dtRowMensual("m" & inti) = Decimal.Round(arrTotImpStatsDsMensual(inti), 2)
-                        newDtVal = newDtVal & Format(arrTotImpStatsDsMensual(inti), "##0.00").ToString
+                        newDtVal = newDtVal & Format(arrTotImpStatsDsMensual(inti), "##0.00")
                         If inti <> 12 Then newDtVal = newDtVal & "|"
                     Next
 
@@ -914,7 +911,7 @@ AttachOK:
                 dtRowComensales(2) = intStatsDSPer4
                 dtRowComensales(3) = Decimal.Round(pPer4, 2)
                 ' The file line shows pPer4 with one decimal, while the table keeps two.
-                newDtVal = intCtasCerradas.ToString & "|" & intCtasAbiertas.ToString & "|" & intStatsDSPer4.ToString & "|" & Format(pPer4, "##0.0").ToString
+                newDtVal = intCtasCerradas.ToString & "|" & intCtasAbiertas.ToString & "|" & intStatsDSPer4.ToString & "|" & Format(pPer4, "##0.0")
                 dtComensales.Rows.Add(dtRowComensales)
                 lstNewDt.Add(newDtVal)
 
@@ -922,14 +919,14 @@ AttachOK:
                 newDtVal = ""
                 ' The resumen fields are: daily total, pPer1, week, pPer2, month, pPer3, running
                 ' year total, pPer5. dtResumen columns r1 to r8 follow the same order.
-                newDtVal = Format(dblStatsDsDiario, "##0.00").ToString & "|" _
-                    & Format(pPer1, "##0.0").ToString & "|" _
-                    & Format(dblStatsDsSemanal, "##0.00").ToString & "|" _
-                    & Format(pPer2, "##0.0").ToString & "|" _
-                    & Format(dblStatsDsMensual, "##0.00").ToString & "|" _
-                    & Format(pPer3, "##0.0").ToString & "|" _
-                    & Format(dblVtaSecMensual, "##0.00").ToString & "|" _
-                    & Format(pPer5, "##0.0").ToString
+                newDtVal = Format(dblStatsDsDiario, "##0.00") & "|" _
+                    & Format(pPer1, "##0.0") & "|" _
+                    & Format(dblStatsDsSemanal, "##0.00") & "|" _
+                    & Format(pPer2, "##0.0") & "|" _
+                    & Format(dblStatsDsMensual, "##0.00") & "|" _
+                    & Format(pPer3, "##0.0") & "|" _
+                    & Format(dblVtaSecMensual, "##0.00") & "|" _
+                    & Format(pPer5, "##0.0")
 
                 dtResumen = New DataTable
                 For inti = 1 To 8 Step 1
@@ -962,11 +959,11 @@ AttachOK:
                 dtRowAnual(4) = Decimal.Round(dblStatsDsAnoAnt3, 2)
                 dtAnual.Rows.Add(dtRowAnual)
 
-                newDtVal = Format(dblVtaSecMensual, "##0.00").ToString & "|" _
-                    & Format(dblStatsDsAnoCrdBan, "##0.00").ToString & "|" _
-                    & Format(dblStatsDsAnoAnt, "##0.00").ToString & "|" _
-                    & Format(dblStatsDsAnoAnt2, "##0.00").ToString & "|" _
-                    & Format(dblStatsDsAnoAnt3, "##0.00").ToString
+                newDtVal = Format(dblVtaSecMensual, "##0.00") & "|" _
+                    & Format(dblStatsDsAnoCrdBan, "##0.00") & "|" _
+                    & Format(dblStatsDsAnoAnt, "##0.00") & "|" _
+                    & Format(dblStatsDsAnoAnt2, "##0.00") & "|" _
+                    & Format(dblStatsDsAnoAnt3, "##0.00")
 
                 lstNewDt.Add(newDtVal)
 
@@ -1400,8 +1397,6 @@ SELECT [OpeIns_Cve]
                 ' PdvPlu is read whole. PdvPlu_CanPlu is retyped before Fill, under the same rule
                 ' as PdvPrm.
                 strSQLQuery = "SELECT * FROM PdvPlu"
-
-                Dim dtPdvPluTemp As New DataTable
 
                 Using cnn1SierraSvr As New SqlConnection(mStrBDRepConn)
                     Using cmdSierraSvr As New SqlCommand(strSQLQuery, cnn1SierraSvr)

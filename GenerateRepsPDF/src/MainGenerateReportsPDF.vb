@@ -76,7 +76,7 @@ Module MainGenerateReportsPDF
             ' "guid" logging property below. Both "/u:value" and "/uvalue" are accepted.
             For i = 1 To args.Length - 1
 
-                If args(i).ToString.StartsWith("/u") Then
+                If args(i).StartsWith("/u") Then
                     UUID = args(i).Replace("/u", "")
                     If UUID.StartsWith(":") Then
                         UUID = UUID.Remove(0, 1)
@@ -111,17 +111,17 @@ Module MainGenerateReportsPDF
 
                 For i = 1 To args.Length - 1
 
-                    If args(i).ToString.StartsWith("/u") Then
+                    If args(i).StartsWith("/u") Then
                         UUID = args(i).Replace("/u", "")
                         If UUID.StartsWith(":") Then
                             UUID = UUID.Remove(0, 1)
                         End If
-                    ElseIf args(i).ToString.StartsWith("/c") Then
+                    ElseIf args(i).StartsWith("/c") Then
                         cliente = args(i).Replace("/c", "")
                         If cliente.StartsWith(":") Then
                             cliente = cliente.Remove(0, 1)
                         End If
-                    ElseIf args(i).ToString.StartsWith("/s") Then
+                    ElseIf args(i).StartsWith("/s") Then
                         sucursal = args(i).Replace("/s", "")
                         If sucursal.StartsWith(":") Then
                             sucursal = sucursal.Remove(0, 1)
@@ -188,10 +188,10 @@ Module MainGenerateReportsPDF
                 End If
 
                 If debuglog Then
-                    GenRepLogger.Info("Cliente : " & cliente.ToString.PadLeft(6, "0"))
+                    GenRepLogger.Info("Cliente : " & cliente.PadLeft(6, "0"))
                 End If
                 If debuglog Then
-                    GenRepLogger.Info("Sucursal: " & sucursal.ToString.PadLeft(3, "0"))
+                    GenRepLogger.Info("Sucursal: " & sucursal.PadLeft(3, "0"))
                 End If
 
                 Dim strImpresorReportes As String = mStrImpresorReportes
@@ -234,9 +234,9 @@ Module MainGenerateReportsPDF
                     ReportsData = drReportsData.CopyToDataTable
                 Else
                     GenRepLogger.Error("No se encontraron datos, cliente: " &
-                                       cliente.ToString.PadLeft(6, "0") &
+                                       cliente.PadLeft(6, "0") &
                                        " sucursal: " &
-                                       sucursal.ToString.PadLeft(3, "0"))
+                                       sucursal.PadLeft(3, "0"))
                     GoTo EndNow
                 End If
 
@@ -256,8 +256,8 @@ Module MainGenerateReportsPDF
                         AesEncryption.Decrypt_CBC(
                         strReportsDatos)))
 
-                Dim AllReportsData As New AllReportsResponseSwagger
-                Dim LstAllReportsData As New List(Of AllReportsDataSwagger)
+                Dim AllReportsData As AllReportsResponseSwagger
+                Dim LstAllReportsData As List(Of AllReportsDataSwagger)
 
                 ' No Iterations (98 excluded)
                 AllReportsData = JsonConvert.DeserializeObject(Of AllReportsResponseSwagger)(ReportsDataString, Vars.JSONDecimalSettings)
@@ -465,7 +465,7 @@ Module MainGenerateReportsPDF
 
                 ' Serialize Object
                 Dim ReportsDataJson As String =
-                    JsonConvert.SerializeObject(AllReportsData, Formatting.Indented).ToString
+                    JsonConvert.SerializeObject(AllReportsData, Formatting.Indented)
 
                 ' Compress
                 Dim strReportsDataCompress As String = String.Empty
@@ -482,7 +482,7 @@ Module MainGenerateReportsPDF
                 Try
                     bReportsDataCompress = CompressString(ReportsDataJson)
                     Try
-                        strReportsDataCompress = Convert.ToBase64String(bReportsDataCompress.ToArray)
+                        strReportsDataCompress = Convert.ToBase64String(bReportsDataCompress)
                         Try
                             strReportsDataBase64Encrypted = AesEncryption.Encrypt_CBC(strReportsDataCompress)
                         Catch ex As Exception
@@ -527,9 +527,8 @@ Module MainGenerateReportsPDF
                 ' Report 98 is serialized, compressed, Base64-encoded and encrypted on its own, in
                 ' the same order as the other reports.
                 Dim ReportsDataJson98 As String =
-                    JsonConvert.SerializeObject(rReportsData98, Formatting.Indented).ToString
+                    JsonConvert.SerializeObject(rReportsData98, Formatting.Indented)
 
-                Dim strReportsDataCompress98 As String = String.Empty
                 Dim bReportsDataCompress98(0) As Byte
                 Dim strReportsDataBase64From98 As String = String.Empty
                 Dim strReportsDataBase64Encrypted98 As String = String.Empty
@@ -537,7 +536,7 @@ Module MainGenerateReportsPDF
                 Try
                     bReportsDataCompress98 = CompressString(ReportsDataJson98)
                     Try
-                        strReportsDataBase64From98 = Convert.ToBase64String(bReportsDataCompress98.ToArray)
+                        strReportsDataBase64From98 = Convert.ToBase64String(bReportsDataCompress98)
                         Try
                             strReportsDataBase64Encrypted98 = AesEncryption.Encrypt_CBC(strReportsDataBase64From98)
                         Catch ex As Exception
@@ -707,12 +706,11 @@ EndNow:
 
         Dim [end] As DateTime = DateTime.UtcNow
         Dim elapsed As TimeSpan = TimeSpan.FromMilliseconds(sw.ElapsedMilliseconds)
-        Dim rvalue As Integer = exitcode
         ' The summary line is written whether or not debug logging is on, e.g. "000042 007 05
         ' <start> <end> <elapsed> 12.345".
-        GenRepDebugLog.Debug(cliente.ToString.PadLeft(6, "0") & " " &
-                                  sucursal.ToString.PadLeft(3, "0") & " " &
-                                  rvalue.ToString.PadLeft(2, "0") & " " &
+        GenRepDebugLog.Debug(cliente.PadLeft(6, "0") & " " &
+                                  sucursal.PadLeft(3, "0") & " " &
+                                  exitcode.ToString.PadLeft(2, "0") & " " &
                                   start.ToString("yyyy-MM-ddTHH:mm:ss.ffff") & " " &
                                   [end].ToString("yyyy-MM-ddTHH:mm:ss.ffff") & " " &
                                   elapsed.ToString & " " &
@@ -762,8 +760,8 @@ EndNow:
         Dim dec_exchrate As Decimal
 
         ' Vars
-        Dim NombreEmpresa As String = New String("")
-        Dim NumeroSucursal As String = New String("")
+        Dim NombreEmpresa As String = String.Empty
+        Dim NumeroSucursal As String = String.Empty
         Try
 
             ' Set Nombre empresa
@@ -1008,10 +1006,9 @@ EndNow:
             End If
 
             If report = "17" Then
-                Dim dtMotivos As New DataTable
                 ' Unlike "data", this table is not copied, so these renames apply to the table
                 ' inside rep.data itself.
-                dtMotivos = ds.Tables("MotivosCancelacion")
+                Dim dtMotivos As DataTable = ds.Tables("MotivosCancelacion")
                 dtMotivos.Columns("Cve").ColumnName = "aCve"
                 dtMotivos.Columns("Des").ColumnName = "aDes"
                 cyrReporte1.Subreports.Item("MotCan").SetDataSource(dtMotivos)
@@ -1230,11 +1227,8 @@ EndNow:
         Try
             ' Copy folder to ~reps.
 
-            Dim strActualPath As String =
-                    Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase).LocalPath)
             Dim pathDirReps As String =
                     mPathDocsPdv & "Reps\Rpt"
-            Dim pathZipReps As String = strActualPath & "\reps.zip"
 
             ' Re define temp PATH
             strRptTmp = mPathDocsPdv & "Reps\" & UUID
@@ -1301,8 +1295,7 @@ EndNow:
                                      ByVal strTargetDir As String,
                                      Optional strFiles As String = "") As Boolean
         Try
-            Dim metodo As Boolean = _7zUn7zLocalPDF(strZipname, strTargetDir, strFiles)
-            Return metodo
+            Return _7zUn7zLocalPDF(strZipname, strTargetDir, strFiles)
         Catch ex As Exception
             GenRepLogger.Error("Extract7z ", ex)
             Return False
