@@ -47,7 +47,7 @@ Module MainGenerateReportsPDF
         Dim mSql As String
         Dim qReportesInsert As String
         Dim qReportes98Update As String
-        Dim exitcode As Integer = 0
+        Dim generatedReports As Integer = 0
 
         Dim sw As Stopwatch = New Stopwatch()
         sw.Start()
@@ -105,8 +105,8 @@ Module MainGenerateReportsPDF
 
             lstArgs.Clear()
 
-            ' With no arguments nothing is read or written. Only a warning is logged and exitcode
-            ' stays 0.
+            ' With no arguments nothing is read or written. Only a warning is logged and
+            ' generatedReports stays 0.
             If args.Length > 1 Then
 
                 For i = 1 To args.Length - 1
@@ -365,17 +365,15 @@ Module MainGenerateReportsPDF
                                                    no & " generado en " &
                                                    CloudPath & pdfFileName)
                                 End If
-                                ' exitcode counts successfully rendered reports, not errors. Main
-                                ' is a Sub and does not return it; it only appears in the final
-                                ' log line.
-                                exitcode += 1
+                                ' Main is a Sub: the count goes only into the log lines.
+                                generatedReports += 1
                             End If
                         End If
                     End If
                 Next
 
                 ' ====================================
-                '   Generar Reporte de strReportsDatos98
+                '   Generar Reporte de reportsData98
                 ' ====================================
                 reportsData98 = ReportsData(0)("reportesDatos98Temp")
 
@@ -407,7 +405,7 @@ Module MainGenerateReportsPDF
                 ' generar el pdf y la cadena del pdf
                 If rReportsData98.pdfFile64 = Nothing Then
                     ' Report 98 is rendered only when it has no PDF yet. If one is already
-                    ' present, exitcode is not incremented for it.
+                    ' present, generatedReports is not incremented for it.
                     Dim pdfB64String As String = String.Empty
                     Dim swReportsDataPDF As Stopwatch = New Stopwatch()
 
@@ -454,13 +452,13 @@ Module MainGenerateReportsPDF
                                                    "98" & " generado en " &
                                                    CloudPath & pdfFileName98)
                         End If
-                        exitcode += 1
+                        generatedReports += 1
                     End If
 
                 End If
 
                 If debuglog Then
-                    GenRepLogger.Info(CStr(exitcode) & " reportes generados.")
+                    GenRepLogger.Info(CStr(generatedReports) & " reportes generados.")
                 End If
 
                 ' Serialize Object
@@ -710,7 +708,7 @@ EndNow:
         ' <start> <end> <elapsed> 12.345".
         GenRepDebugLog.Debug(cliente.PadLeft(6, "0") & " " &
                                   sucursal.PadLeft(3, "0") & " " &
-                                  exitcode.ToString.PadLeft(2, "0") & " " &
+                                  generatedReports.ToString.PadLeft(2, "0") & " " &
                                   start.ToString("yyyy-MM-ddTHH:mm:ss.ffff") & " " &
                                   [end].ToString("yyyy-MM-ddTHH:mm:ss.ffff") & " " &
                                   elapsed.ToString & " " &
